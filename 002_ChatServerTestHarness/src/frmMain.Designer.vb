@@ -168,7 +168,6 @@ Partial Class frmMain
         'Server
         '
         Me.Server.EchoDataToSender = False
-        Me.Server.IPAddress = CType(resources.GetObject("Server.IPAddress"), System.Net.IPAddress)
         Me.Server.ListenPort = 19203
         Me.Server.MaxConnections = 100
         Me.Server.MaxMessagesPerMinute = 10000
