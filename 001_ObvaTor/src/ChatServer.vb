@@ -452,7 +452,7 @@ Public Class ChatServer
                                     '
                                     ' If this is the first time sending data or its been longer
                                     ' than a minute since we last sent data, reset the
-                                    ' TimeStamp and NumMessagesSentAtLastTimeStamp
+                                    ' TimeStamp and count this message as the first of the minute
                                     Dim AllowMsg As Boolean
 
                                     ' DateDiff with DateInterval.Minute counts clock-minute
@@ -463,7 +463,7 @@ Public Class ChatServer
                                     ' allowed one.
                                     If DateDiff(DateInterval.Minute, client.TimeStamp, Now()) >= 1 Then
                                         client.TimeStamp = Now
-                                        client.NumMessagesSentAtLastTimeStamp = 0
+                                        client.NumMessagesSentAtLastTimeStamp = 1
 
                                         AllowMsg = True
                                     Else
