@@ -1,0 +1,77 @@
+' Drives the program's window as a person would, on this host's first address.
+Public Class FrmMainTests
+
+    Private Shared Function Find(ByVal Form As Form, ByVal Name As String) As Control
+        Return Form.Controls.Find(Name, True)(0)
+    End Function
+
+    <Fact>
+    Public Sub StartsWithTypedSettingsShowsTheCountAndStops()
+        Using form As New ChatServerTestHarness.frmMain()
+            form.Show()
+            Dim addresses As ListBox = CType(Find(form, "IPAddressList"), ListBox)
+            Dim port As Control = Find(form, "txtPort"), count As Control = Find(form, "lblConnections")
+            Dim start As Button = CType(Find(form, "StartButton"), Button)
+            Assert.Equal("19203", port.Text)
+            Assert.Equal("1024", Find(form, "txtReceiveBufferSize").Text)
+
+            addresses.SelectedIndex = 0
+            Dim address As IPAddress = CType(addresses.SelectedItem, IPAddress)
+            port.Text = "19311"
+            Find(form, "txtWelcome").Text = "Hello"
+            start.PerformClick()
+            Assert.Equal("Stop", start.Text)
+            Assert.False(port.Enabled)
+            Using client As TcpClient = ChatServerTests.Connect(address, 19311)
+                Assert.Equal("Hello", ChatServerTests.Receive(client, 5))
+                ChatServerTests.WaitFor(Function() count.Text = "1", Pump:=True)
+
+                start.PerformClick()
+                Assert.Equal("Start", start.Text)
+                Assert.True(port.Enabled)
+                Assert.Equal("0", count.Text)
+                Assert.Equal("", ChatServerTests.Receive(client, 1))
+            End Using
+
+            ' Closing the window stops a running server.
+            start.PerformClick()
+            Using client As TcpClient = ChatServerTests.Connect(address, 19311)
+                Assert.Equal("Hello", ChatServerTests.Receive(client, 5))
+                ChatServerTests.WaitFor(Function() count.Text = "1", Pump:=True)
+                form.Close()
+                Assert.Equal("", ChatServerTests.Receive(client, 1))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NotANumberShowsItsMessageAndLeavesTheServerStopped()
+        Using form As New ChatServerTestHarness.frmMain(), closer As New Windows.Forms.Timer With {.Interval = 100}
+            form.Show()
+            Dim shown As String = Nothing
+            ' Closes the message box once it is open; Mono's keeps its text in msgbox_text.
+            AddHandler closer.Tick,
+                Sub()
+                    For Each open As Form In Application.OpenForms
+                        If open IsNot form Then
+                            shown = CStr(open.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(open))
+                            open.Close()
+                            Exit For
+                        End If
+                    Next
+                End Sub
+            Find(form, "txtPort").Text = "19312"
+            Find(form, "txtMaxConnections").Text = "many"
+            closer.Start()
+            CType(Find(form, "StartButton"), Button).PerformClick()
+
+            Assert.Equal("Please enter a number for Max Connections", shown)
+            Assert.Equal("Start", Find(form, "StartButton").Text)
+            Assert.True(Find(form, "txtMaxConnections").Enabled)
+            Dim address As IPAddress = CType(CType(Find(form, "IPAddressList"), ListBox).Items(0), IPAddress)
+            Using client As New TcpClient(address.AddressFamily)
+                Assert.Throws(Of SocketException)(Sub() client.Connect(address, 19312))
+            End Using
+        End Using
+    End Sub
+End Class
