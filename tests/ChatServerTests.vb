@@ -38,6 +38,13 @@ Public Class ChatServerTests
         Return Encoding.ASCII.GetString(buffer, 0, total)
     End Function
 
+    ' Connects to the server and reads the welcome message, which must come first.
+    Private Shared Function ConnectGreeted(ByVal Server As ChatServer) As TcpClient
+        Dim client As TcpClient = Connect(Server.IPAddress, Server.ListenPort)
+        Assert.Equal(Server.WelcomeMessage, Receive(client, Server.WelcomeMessage.Length))
+        Return client
+    End Function
+
     Private Shared Sub Send(ByVal Client As TcpClient, ByVal Text As String)
         Dim bytes As Byte() = Encoding.ASCII.GetBytes(Text)
         Client.GetStream().Write(bytes, 0, bytes.Length)
@@ -59,9 +66,7 @@ Public Class ChatServerTests
         server.WelcomeMessage = "Hi" & vbCrLf
         server.StartServer()
         Try
-            Using a As TcpClient = Connect(server.IPAddress, 19301), b As TcpClient = Connect(server.IPAddress, 19301)
-                Assert.Equal("Hi" & vbCrLf, Receive(a, 4))
-                Assert.Equal("Hi" & vbCrLf, Receive(b, 4))
+            Using a As TcpClient = ConnectGreeted(server), b As TcpClient = ConnectGreeted(server)
                 WaitFor(Function() lastCount = 2)
                 Assert.Equal(2, server.CurrentConnections)
 
@@ -87,13 +92,10 @@ Public Class ChatServerTests
         ' The count starts again in a later clock minute, so the test keeps clear of a change.
         If Now.Second >= 50 Then Thread.Sleep((61 - Now.Second) * 1000)
         Dim server As ChatServer = NewServer(19302)
-        Dim welcomeLength As Integer = server.WelcomeMessage.Length
         server.MaxMessagesPerMinute = 2
         server.StartServer()
         Try
-            Using a As TcpClient = Connect(server.IPAddress, 19302), b As TcpClient = Connect(server.IPAddress, 19302)
-                Receive(a, welcomeLength)
-                Receive(b, welcomeLength)
+            Using a As TcpClient = ConnectGreeted(server), b As TcpClient = ConnectGreeted(server)
                 For Each message As String In {"1", "2"}
                     Send(a, message)
                     Assert.Equal(message, Receive(b, 1))
@@ -112,11 +114,8 @@ Public Class ChatServerTests
         server.MaxConnections = 1
         server.StartServer()
         Try
-            Using a As TcpClient = Connect(server.IPAddress, 19303)
-                Assert.Equal(server.WelcomeMessage, Receive(a, server.WelcomeMessage.Length))
-                Using b As TcpClient = Connect(server.IPAddress, 19303)
-                    Assert.Equal("", Receive(b, server.WelcomeMessage.Length))
-                End Using
+            Using a As TcpClient = ConnectGreeted(server), b As TcpClient = Connect(server.IPAddress, 19303)
+                Assert.Equal("", Receive(b, server.WelcomeMessage.Length))
                 Assert.Equal(1, server.CurrentConnections)
                 Assert.Equal(1, lastCount)
             End Using
@@ -128,12 +127,9 @@ Public Class ChatServerTests
     <Fact>
     Public Sub StopClosesEveryClientAndStartServesAgain()
         Dim server As ChatServer = NewServer(19304)
-        Dim welcomeLength As Integer = server.WelcomeMessage.Length
         server.StartServer()
         Try
-            Using a As TcpClient = Connect(server.IPAddress, 19304), b As TcpClient = Connect(server.IPAddress, 19304)
-                Receive(a, welcomeLength)
-                Receive(b, welcomeLength)
+            Using a As TcpClient = ConnectGreeted(server), b As TcpClient = ConnectGreeted(server)
                 server.StopServer()
                 Assert.Equal("", Receive(a, 1))
                 Assert.Equal("", Receive(b, 1))
@@ -142,9 +138,7 @@ Public Class ChatServerTests
             End Using
 
             server.StartServer()
-            Using c As TcpClient = Connect(server.IPAddress, 19304)
-                Assert.Equal(server.WelcomeMessage, Receive(c, welcomeLength))
-            End Using
+            ConnectGreeted(server).Close()
         Finally
             server.StopServer()
         End Try
