@@ -33,6 +33,18 @@ Public Class FrmMainTests
                 Assert.Equal("", ChatServerTests.Receive(client, 1))
             End Using
 
+            ' Stop clicked as a client leaves, before the window has shown the new count.
+            start.PerformClick()
+            Using client As TcpClient = ChatServerTests.Connect(address, 19311)
+                ChatServerTests.WaitFor(Function() count.Text = "1", Pump:=True)
+            End Using
+            Thread.Sleep(500)
+            Dim window As Thread = Thread.CurrentThread
+            Using watchdog As New Threading.Timer(Sub() window.Interrupt(), Nothing, 5000, Timeout.Infinite)
+                start.PerformClick()
+            End Using
+            Assert.Equal("Start", start.Text)
+
             ' Closing the window stops a running server.
             start.PerformClick()
             Using client As TcpClient = ChatServerTests.Connect(address, 19311)

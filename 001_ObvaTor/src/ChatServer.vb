@@ -517,6 +517,7 @@ Public Class ChatServer
 
             ' Check the clients collection for clients that 
             ' need to be removed
+            Dim connections As Integer = -1
             SyncLock clients
                 Dim preCleanUp As Integer
 
@@ -540,12 +541,13 @@ Public Class ChatServer
                     Next i
                 Loop While dirty = True
 
-                ' Raised only when the count changed, and while the clients lock is still held. If
-                ' a synchronizing object is set, this thread waits for the handler to finish.
+                ' Raised only when the count changed, and after the lock is released: a handler
+                ' run through the synchronizing object may itself wait for the clients lock.
                 If clients.Count <> preCleanUp Then
-                    SafeOnConnectionChange(clients.Count)
+                    connections = clients.Count
                 End If
             End SyncLock
+            If (connections > -1) Then SafeOnConnectionChange(connections)
 
             ' If stopFlag set to TRUE by owning ChatServer, don't
             ' bother processing any more data
