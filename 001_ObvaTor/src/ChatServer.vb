@@ -532,6 +532,7 @@ Public Class ChatServer
 
                     For i = 0 To clients.Count - 1
                         If CType(clients(i), ClientContext).RemoveFlag Then
+                            CType(clients(i), ClientContext).Socket.Close()
                             clients.Remove(clients(i))
 
                             dirty = True
