@@ -80,6 +80,13 @@ Public Class FrmMainTests
             Assert.Equal("Please enter a number for Max Connections", shown)
             Assert.Equal("Start", Find(form, "StartButton").Text)
             Assert.True(Find(form, "txtMaxConnections").Enabled)
+
+            ' So does a number too large for an Integer.
+            shown = Nothing
+            Find(form, "txtMaxConnections").Text = "1e10"
+            CType(Find(form, "StartButton"), Button).PerformClick()
+            Assert.Equal("Please enter a number for Max Connections", shown)
+            Assert.True(Find(form, "txtMaxConnections").Enabled)
             Dim address As IPAddress = CType(CType(Find(form, "IPAddressList"), ListBox).Items(0), IPAddress)
             Using client As New TcpClient(address.AddressFamily)
                 Assert.Throws(Of SocketException)(Sub() client.Connect(address, 19312))

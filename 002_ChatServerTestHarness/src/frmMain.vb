@@ -31,9 +31,9 @@ Public Class frmMain
 
         '---Either start or stop the server
         If StartButton.Text = "Start" Then
-            ' IsNumeric also accepts decimals, which CType rounds to the nearest even integer, so
+            ' IsInteger also accepts decimals, which CType rounds to the nearest even integer, so
             ' "12.5" becomes 12.
-            If IsNumeric(txtPort.Text) Then
+            If IsInteger(txtPort.Text) Then
                 Server.ListenPort = CType(txtPort.Text, Integer)
             Else
                 EnableControls(True)
@@ -41,7 +41,7 @@ Public Class frmMain
                 Return
             End If
 
-            If IsNumeric(txtReceiveBufferSize.Text) Then
+            If IsInteger(txtReceiveBufferSize.Text) Then
                 Server.ReceiveBufferSize = CType(txtReceiveBufferSize.Text, Integer)
             Else
                 EnableControls(True)
@@ -49,7 +49,7 @@ Public Class frmMain
                 Return
             End If
 
-            If IsNumeric(txtMaxConnections.Text) Then
+            If IsInteger(txtMaxConnections.Text) Then
                 Server.MaxConnections = CType(txtMaxConnections.Text, Integer)
             Else
                 EnableControls(True)
@@ -57,7 +57,7 @@ Public Class frmMain
                 Return
             End If
 
-            If IsNumeric(txtMaxMessagesPerMinute.Text) Then
+            If IsInteger(txtMaxMessagesPerMinute.Text) Then
                 Server.MaxMessagesPerMinute = CType(txtMaxMessagesPerMinute.Text, Integer)
             Else
                 EnableControls(True)
@@ -92,6 +92,12 @@ Public Class frmMain
         '---Let the server know which address to listen on
         Server.IPAddress = Server.IPAddresses(IPAddressList.SelectedIndex)
     End Sub
+
+    '---IsNumeric also passes numbers that do not fit in an Integer, such as "1e10", on which
+    '   CType would throw
+    Private Function IsInteger(ByVal Text As String) As Boolean
+        Return IsNumeric(Text) AndAlso CDbl(Text) >= Integer.MinValue AndAlso CDbl(Text) <= Integer.MaxValue
+    End Function
 
     Private Sub EnableControls(ByVal Enabled As Boolean)
 
