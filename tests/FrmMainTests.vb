@@ -91,6 +91,20 @@ Public Class FrmMainTests
             Using client As New TcpClient(address.AddressFamily)
                 Assert.Throws(Of SocketException)(Sub() client.Connect(address, 19312))
             End Using
+
+            ' A port that another program holds shows the server's error and leaves it stopped.
+            Dim holder As New TcpListener(address, 19312)
+            holder.Start()
+            Try
+                shown = Nothing
+                Find(form, "txtMaxConnections").Text = "100"
+                CType(Find(form, "StartButton"), Button).PerformClick()
+                Assert.NotNull(shown)
+                Assert.Equal("Start", Find(form, "StartButton").Text)
+                Assert.True(Find(form, "txtMaxConnections").Enabled)
+            Finally
+                holder.Stop()
+            End Try
         End Using
     End Sub
 End Class

@@ -228,9 +228,10 @@ Public Class ChatServer
             StopServer()
         End If
 
-        ' Start the listener up
+        ' Start the listener up here, so that a port already in use throws to the caller
         Try
             listener = New TcpListener(IPAddress, ListenPort)
+            listener.Start()
         Catch ex As Exception
             Throw ex
         End Try
@@ -305,9 +306,6 @@ Public Class ChatServer
     Private Sub _startServer()
         ' Encode the welcome message
         welcome = Encoding.ASCII.GetBytes(WelcomeMessage)
-
-        ' Start listening now
-        listener.Start()
 
         Dim client As ClientContext
         Dim connections As Integer

@@ -68,7 +68,13 @@ Public Class frmMain
             Server.WelcomeMessage = txtWelcome.Text
 
             '---Start Accepting Connections
-            Server.StartServer()
+            Try
+                Server.StartServer()
+            Catch ex As Exception
+                EnableControls(True)
+                MsgBox(ex.Message)
+                Return
+            End Try
             StartButton.Text = "Stop"
             ' Only the button comes back while running; the settings stay locked until the server
             ' is stopped.
