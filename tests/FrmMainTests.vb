@@ -38,6 +38,8 @@ Public Class FrmMainTests
             Using client As TcpClient = ChatServerTests.Connect(address, 19311)
                 ChatServerTests.WaitFor(Function() count.Text = "1", Pump:=True)
             End Using
+            ' The server's new count now waits for this thread, which does not pump; a Stop that
+            ' waited for the server in turn would hang, so the watchdog interrupts it.
             Thread.Sleep(500)
             Dim window As Thread = Thread.CurrentThread
             Using watchdog As New Threading.Timer(Sub() window.Interrupt(), Nothing, 5000, Timeout.Infinite)
