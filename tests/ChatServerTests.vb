@@ -114,7 +114,7 @@ Public Class ChatServerTests
         server.MaxConnections = 1
         server.StartServer()
         Try
-            Using a As TcpClient = ConnectGreeted(server), b As TcpClient = Connect(server.IPAddress, 19303)
+            Using a As TcpClient = ConnectGreeted(server), b As TcpClient = Connect(server.IPAddress, server.ListenPort)
                 Assert.Equal("", Receive(b, server.WelcomeMessage.Length))
                 Assert.Equal(1, server.CurrentConnections)
                 Assert.Equal(1, lastCount)

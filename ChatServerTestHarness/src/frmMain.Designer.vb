@@ -19,7 +19,6 @@ Partial Class frmMain
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmMain))
         Me.StartButton = New System.Windows.Forms.Button()
         Me.IPAddressList = New System.Windows.Forms.ListBox()
         Me.Label1 = New System.Windows.Forms.Label()

@@ -44,10 +44,7 @@ Public Class ChatServer
         If Me.SynchronizingObject Is Nothing Then
             OnConnectionChange(NumConnections)
         Else
-            Dim cb As New OnConnectionChangeCallback(AddressOf OnConnectionChange)
-            Dim args As Object() = {NumConnections}
-
-            SynchronizingObject.Invoke(cb, args)
+            SynchronizingObject.Invoke(New OnConnectionChangeCallback(AddressOf OnConnectionChange), New Object() {NumConnections})
         End If
     End Sub
 
@@ -65,9 +62,7 @@ Public Class ChatServer
     Public ReadOnly Property IPAddresses() As IPAddress()
         Get
             ' Get the IPAddress of the local machine
-            Dim ipHostInfo As IPHostEntry = Dns.GetHostEntry(My.Computer.Name)
-
-            Return ipHostInfo.AddressList
+            Return Dns.GetHostEntry(My.Computer.Name).AddressList
         End Get
     End Property
 
@@ -117,11 +112,9 @@ Public Class ChatServer
             If Not (Value Is Nothing) Then
 
                 ' Validate Value is in the list of Addresses 
-                Dim addresses As IPAddress()
                 Dim found As Boolean = False
 
-                addresses = IPAddresses
-                For Each ipAdd As IPAddress In addresses
+                For Each ipAdd As IPAddress In IPAddresses
                     ' Addresses are compared by their string form, not by reference.
                     If (ipAdd.ToString() = Value.ToString()) Then
                         found = True
