@@ -230,7 +230,7 @@ Public Class ChatServer
         End Try
 
         ' Initialize and start the listen thread
-        listenThread = New Thread(AddressOf Me._startServer)
+        listenThread = New Thread(AddressOf Me._listen)
         listenThread.Start()
 
         ' Initializes and starts the thread that sends/receives data
@@ -291,12 +291,12 @@ Public Class ChatServer
         SafeOnConnectionChange(0)
     End Sub
 
-    '_______________StartServer_________________________________________
+    '_______________listen______________________________________________
     ' Runs on a separate thread, this method monitors for and accepts
     ' pending client connections and then adds them to the client 
     ' collection.
     '------------------------------------------------------------------
-    Private Sub _startServer()
+    Private Sub _listen()
         ' Encode the welcome message
         welcome = Encoding.ASCII.GetBytes(WelcomeMessage)
 
@@ -304,13 +304,13 @@ Public Class ChatServer
         Dim connections As Integer
         Try
             While True
-                Dim socketTemp As Socket
+                Dim clientSocket As Socket
 
                 ' Blocks until a connection arrives. listener.Stop in StopServer makes this call
                 ' throw, which ends the loop through the outer Catch.
-                socketTemp = listener.AcceptSocket()
+                clientSocket = listener.AcceptSocket()
 
-                If Not socketTemp Is Nothing Then
+                If Not clientSocket Is Nothing Then
                     ' Initialize ClientCount
                     connections = -1
 
@@ -318,7 +318,7 @@ Public Class ChatServer
                     ' only for an accepted client, and after the lock is released.
                     SyncLock clients
                         If clients.Count < MaxConnections Then
-                            client = New ClientContext(socketTemp)
+                            client = New ClientContext(clientSocket)
                             ' Queued before the client is added to clients, so the welcome is the
                             ' first item in its queue, ahead of any broadcast. It is the same
                             ' array for every client, encoded as ASCII when the listen thread
@@ -331,9 +331,9 @@ Public Class ChatServer
                         Else
                             ' Close the socket immediately
                             Try
-                                socketTemp.Shutdown(SocketShutdown.Both)
+                                clientSocket.Shutdown(SocketShutdown.Both)
                                 Thread.Sleep(100)
-                                socketTemp.Close()
+                                clientSocket.Close()
                             Catch
                             End Try
                         End If
@@ -404,12 +404,12 @@ Public Class ChatServer
                                 ' NOTE: I don't dequeue the Sender until I actually send
                                 '   the message.  For one thing, I need to know the size
                                 '   of the message before I try to send it
-                                Dim temp As Byte() = client.SendQueue.Dequeue()
+                                Dim message As Byte() = client.SendQueue.Dequeue()
 
                                 Try
                                     ' The message is already dequeued, so it is not retried if the
                                     ' send fails.
-                                    client.Socket.Send(temp, temp.Length, SocketFlags.None)
+                                    client.Socket.Send(message, message.Length, SocketFlags.None)
                                 Catch ex As SocketException
                                     ' This client went bad, mark it for removal
                                     client.RemoveFlag = True
@@ -473,10 +473,10 @@ Public Class ChatServer
                                         ' bytes must be copied out before the next Receive. For
                                         ' example, 5 bytes received gives New Byte(4), an array of
                                         ' length 5.
-                                        Dim buf2 As Byte() = New [Byte](numReceived - 1) {}
-                                        Array.Copy(buffer, buf2, numReceived)
+                                        Dim received As Byte() = New [Byte](numReceived - 1) {}
+                                        Array.Copy(buffer, received, numReceived)
 
-                                        _broadcast(buf2, client, EchoDataToSender)
+                                        _broadcast(received, client, EchoDataToSender)
 
                                         ' Stamp this client as active
                                         client.TimeStamp = Now
